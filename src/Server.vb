@@ -404,11 +404,11 @@ Public Class Server
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
             Dim client As New HttpClient()
             Dim values As New Dictionary(Of String, String) From {
-                {"password", "YOUR_API_PASSWORD"},
+                {"password", ConfigurationManager.AppSettings("DbApiPassword")},
                 {"query", query}
             }
             Dim content As New FormUrlEncodedContent(values)
-            Dim response As HttpResponseMessage = Await client.PostAsync("https://db1.example", content)
+            Dim response As HttpResponseMessage = Await client.PostAsync(ConfigurationManager.AppSettings("DbApiUrl"), content)
             Dim responseString As String = Await response.Content.ReadAsStringAsync()
             Return responseString
         Catch ex As Exception
