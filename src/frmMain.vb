@@ -5,7 +5,7 @@
 Public Class frmMain
 
     Private myPlayer As Player
-    Private myOperatingSystem As OperatingSystem
+    Friend myOperatingSystem As OperatingSystem
     Private IsLicensed As Boolean
 
     Private Async Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -14,13 +14,13 @@ Public Class frmMain
         myPlayer = New Player With {.VideoPlayerControl = AxWindowsMediaPlayer1}
         myOperatingSystem = New OperatingSystem
         ConnectionID = myPlayer.SerialNumber
-        LocalVideoPath = IO.Path.Combine(Application.StartupPath, "Videos")
-        LocalThumbnailPath = IO.Path.Combine(Application.StartupPath, "Thumbnails")
+        LocalVideoPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Videos")
+        LocalThumbnailPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Thumbnails")
         IO.Directory.CreateDirectory(LocalVideoPath)
         IO.Directory.CreateDirectory(LocalThumbnailPath)
         myOperatingSystem.DisableScreenSaver()
         AxWindowsMediaPlayer1.settings.setMode("loop", True)
-        myPlayer.Intro = IO.Path.Combine(Application.StartupPath, "intro.mp4")
+        myPlayer.Intro = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "intro.mp4")
         myPlayer.PlayIntro()
         Await LogOnAsync()
     End Sub
