@@ -22,6 +22,14 @@ Public Class LoggingTests
     End Sub
 
     <Fact>
+    Public Sub TheNoLogFilesSwitchStopsTheLogFile()
+        Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\ValneRio\ElnoTix.Silent", "NoLogFiles", "1")
+        Dim silent As New Logging("ValneRio", "ElnoTix.Silent", "9.8.7")
+        silent.LogMessageToFile("not written")
+        Assert.False(File.Exists(silent.LogFile))
+    End Sub
+
+    <Fact>
     Public Sub ANegativeDeleteThresholdThrows()
         Assert.ThrowsAny(Of Exception)(Sub() log.LogDeleteThreshold = -1)
     End Sub
