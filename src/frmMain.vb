@@ -14,13 +14,14 @@ Public Class frmMain
         myPlayer = New Player With {.VideoPlayerControl = AxWindowsMediaPlayer1}
         myOperatingSystem = New OperatingSystem
         ConnectionID = myPlayer.SerialNumber
-        LocalVideoPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Videos")
-        LocalThumbnailPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Thumbnails")
+        Dim ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+        LocalVideoPath = IO.Path.Combine(ProgramFolder, "Videos")
+        LocalThumbnailPath = IO.Path.Combine(ProgramFolder, "Thumbnails")
         IO.Directory.CreateDirectory(LocalVideoPath)
         IO.Directory.CreateDirectory(LocalThumbnailPath)
         myOperatingSystem.DisableScreenSaver()
         AxWindowsMediaPlayer1.settings.setMode("loop", True)
-        myPlayer.Intro = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "intro.mp4")
+        myPlayer.Intro = IO.Path.Combine(ProgramFolder, "intro.mp4")
         myPlayer.PlayIntro()
         Await LogOnAsync()
     End Sub

@@ -138,11 +138,13 @@ Namespace AxWMPLib
         Private Sub ItemClock_Tick(sender As Object, e As EventArgs) Handles ItemClock.Tick
             RaiseEvent PlayStateChange(Me, New _WMPOCXEvents_PlayStateChangeEvent(MediaEnded))
             _index += 1
-            If _index >= currentPlaylist.count AndAlso Not settings.IsLooping Then
-                StopPlaying()
-                Return
+            If _index >= currentPlaylist.count Then
+                If Not settings.IsLooping Then
+                    StopPlaying()
+                    Return
+                End If
+                _index = 0
             End If
-            If _index >= currentPlaylist.count Then _index = 0
             RaiseEvent PlayStateChange(Me, New _WMPOCXEvents_PlayStateChangeEvent(Playing))
         End Sub
     End Class
