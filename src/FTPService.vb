@@ -13,8 +13,8 @@ Public Class FTPService
     Private Shared _FTPPassword As String
     Private Shared _FTPPath As String
     ''' <summary>
-    ''' Set at the start of sync and cleared by FileTransferred after each transferred file and when
-    ''' sync ends. CleanUpFiles deletes nothing while it is True.
+    ''' Set at the start of sync, kept by FileTransferred after each transferred file, and cleared
+    ''' when sync ends. CleanUpFiles deletes nothing while it is True.
     ''' </summary>
     Private Shared _SyncInProgress As Boolean
 
@@ -57,7 +57,7 @@ Public Class FTPService
 
     ''' <summary>
     ''' Uploads one local file with the given credentials. Any failure, including a failed connect
-    ''' or transfer, ends the call without notice to the caller.
+    ''' or transfer, is thrown to the caller.
     ''' </summary>
     Public Sub upload(ByVal customerid As String, ByVal ftpserver As String, ByVal username As String, ByVal password As String, ByVal path As String, ByVal file As String)
 
@@ -93,7 +93,7 @@ Public Class FTPService
                 End If
             End Using
         Catch ex As Exception
-
+            Throw ex
         End Try
     End Sub
 
@@ -156,8 +156,8 @@ Public Class FTPService
                     Task.Run(Function() Server.GetJSON(qStatus)).GetAwaiter().GetResult()
 
                     session.Open(sessionOptions)
-                    ' The handler is attached after Open. Every transferred file clears
-                    ' _SyncInProgress.
+                    ' The handler is attached after Open. Every transferred file keeps
+                    ' _SyncInProgress set until the sync ends.
                     AddHandler session.FileTransferred, AddressOf FileTransferred
 
                     ' Upload files
@@ -312,7 +312,7 @@ Public Class FTPService
     End Sub
 
     Private Sub FileTransferred(sender As Object, e As TransferEventArgs)
-        _SyncInProgress = False
+        _SyncInProgress = True
     End Sub
 
     Public Function SyncInProgress() As Boolean

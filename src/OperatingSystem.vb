@@ -11,6 +11,7 @@ Public Class OperatingSystem
     Const MONITOR_ON As Long = -1
     Const MONITOR_OFF As Long = 2
     Const WM_SYSCOMMAND As Long = &H112
+    Const HWND_BROADCAST As Integer = &HFFFF
 
     Private _IsScreenSaverDisabledByUs As Boolean = False
     ''' <summary>
@@ -31,14 +32,14 @@ Public Class OperatingSystem
         ' Errors are ignored, so IsMonitorOn is updated even if SendMessage fails.
         On Error Resume Next
 
-        SendMessage(0, WM_SYSCOMMAND, SC_MONITORPOWER, MONITOR_ON)
+        SendMessage(HWND_BROADCAST, WM_SYSCOMMAND, SC_MONITORPOWER, MONITOR_ON)
         IsMonitorOn = True
     End Sub
 
     Sub TurnMonitorOff()
         On Error Resume Next
 
-        SendMessage(0, WM_SYSCOMMAND, SC_MONITORPOWER, MONITOR_OFF)
+        SendMessage(HWND_BROADCAST, WM_SYSCOMMAND, SC_MONITORPOWER, MONITOR_OFF)
         IsMonitorOn = False
     End Sub
 

@@ -32,11 +32,11 @@ Public Class Player
                 GetVolumeInformation(ourrootdrive, ourvolumename, Len(ourvolumename), ourserialnum, ourmaxcomp, ourfilesysflags, ourfilesysname, Len(ourfilesysname))
 
                 ' The volume serial is an unsigned 32-bit value read into a signed Integer, so
-                ' serials of 2^31 and above arrive negative; Abs folds them to positive, then the
-                ' Integer becomes the returned String.
-                Return Math.Abs(ourserialnum)
+                ' serials of 2^31 and above arrive negative; Abs folds them to positive, as a Long
+                ' so that 2^31 itself fits, then the number becomes the returned String.
+                Return Math.Abs(CLng(ourserialnum))
             Catch ex As Exception
-                Return Math.Abs(ourserialnum)
+                Return Math.Abs(CLng(ourserialnum))
             End Try
         End Get
     End Property

@@ -87,7 +87,7 @@ Public Class Server
         'convert the json string result to a dataset
         Dim dt As DataTable = ConvertJsonStringToDataSet(result)
 
-        If dt.Rows.Count > 0 Then
+        If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
             CustomerID = dt.Rows(0).Item("CustomerID").ToString
             myFTPService.FTPServer = dt.Rows(0).Item("FTPServer").ToString
             myFTPService.FTPUsername = dt.Rows(0).Item("FTPUsername").ToString
@@ -112,7 +112,7 @@ Public Class Server
         'convert the json string result to a dataset
         Dim dt As DataTable = ConvertJsonStringToDataSet(result)
 
-        If dt.Rows.Count > 0 Then
+        If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
             Dim SpecialCommands As String = ""
             SpecialCommands = dt.Rows(0).Item("Instruction")
             If SpecialCommands <> "" Then
@@ -275,7 +275,7 @@ Public Class Server
             'convert the json string result to a dataset
             Dim dt As DataTable = ConvertJsonStringToDataSet(result)
 
-            If dt.Rows.Count > 0 Then
+            If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 CustomerID = Convert.ToInt32(dt.Rows(0).Item("CustomerID"))
                 PlayerID = Convert.ToInt32(dt.Rows(0).Item("PlayerID"))
                 myFTPService.FTPServer = dt.Rows(0).Item("FTPServer").ToString
@@ -397,12 +397,12 @@ Public Class Server
     Public Async Function PlayerStopMediaASync(ByVal MediaLoggingID As String) As Task
         Await Task.Run(Sub() PlayerStopMedia(MediaLoggingID))
     End Function
+    Private Shared ReadOnly client As New HttpClient()
     Friend Shared Async Function GetJSON(ByVal query As String) As Task(Of String)
         Try
             myLogging.LogMessageToFile("GetJSON: " & query)
             ServicePointManager.Expect100Continue = True
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-            Dim client As New HttpClient()
             Dim values As New Dictionary(Of String, String) From {
                 {"password", ConfigurationManager.AppSettings("DbApiPassword")},
                 {"query", query}

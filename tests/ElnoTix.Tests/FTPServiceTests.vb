@@ -12,8 +12,19 @@ Public Class FTPServiceTests
 
     <Fact>
     Public Sub SyncMirrorsTheRemoteFilesAndDeletesALocalExtra()
-        File.WriteAllText(Path.Combine(LocalVideoPath, "old.mp4"), "old")
-        ftp.sync(1, ftp.FTPServer, ftp.FTPUsername, ftp.FTPPassword, LocalVideoPath, "/public_html/players")
+        Dim old As String = Path.Combine(LocalVideoPath, "old.mp4")
+        File.WriteAllText(old, "old")
+        Dim sync As Task = Task.Run(Sub() ftp.sync(1, ftp.FTPServer, ftp.FTPUsername, ftp.FTPPassword, LocalVideoPath, "/public_html/players"))
+        ' The sync stays in progress, which holds off CleanUpFiles, until the last file is in and
+        ' the extra is gone.
+        Dim started, clearedEarly As Boolean
+        While Not sync.IsCompleted
+            Dim inProgress As Boolean = ftp.SyncInProgress()
+            If started AndAlso Not inProgress AndAlso File.Exists(old) Then clearedEarly = True
+            started = started OrElse inProgress
+        End While
+        sync.Wait()
+        Assert.False(clearedEarly)
         Assert.Equal({"offers.mp4", "playlist.xml", "welcome.mp4"}, FileNames(LocalVideoPath))
         Assert.Equal(File.ReadAllText(PlayerFolder & "/files/welcome.mp4"), File.ReadAllText(Path.Combine(LocalVideoPath, "welcome.mp4")))
         Assert.Equal("2", Query("SELECT Status FROM tblPlayers WHERE ConnectionID = '1'").Rows(0)("Status"))
@@ -28,9 +39,11 @@ Public Class FTPServiceTests
     End Sub
 
     <Fact>
-    Public Sub UploadPutsTheFileIntoTheFolderAndRemovesTheLocalCopy()
+    Public Sub UploadPutsTheFileIntoTheFolderAndRemovesTheLocalCopyOrThrows()
         Dim thumbnail As String = Path.Combine(NewFolder(), "upload.jpg")
         File.WriteAllText(thumbnail, "thumbnail")
+        Assert.ThrowsAny(Of Exception)(Sub() ftp.upload("1", "127.0.0.1", FtpAccount, "wrong", "/public_html/players/1/thumbnail/", thumbnail))
+        Assert.True(File.Exists(thumbnail))
         ftp.upload("1", "127.0.0.1", FtpAccount, FtpAccount, "/public_html/players/1/thumbnail/", thumbnail)
         Assert.False(File.Exists(thumbnail))
         Assert.Equal("thumbnail", File.ReadAllText(PlayerFolder & "/thumbnail/upload.jpg"))

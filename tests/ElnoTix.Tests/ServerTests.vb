@@ -41,6 +41,8 @@ Public Class ServerTests
         Query("UPDATE tblPlayers SET Instruction = '0' WHERE ConnectionID = '1'")
         Assert.Equal("0", myServer.SpecialCommand())
         Assert.Equal("0", myServer.SpecialCommand())
+        ConnectionID = "unlisted"
+        Assert.Equal("", myServer.SpecialCommand())
     End Sub
 
     <Fact>
@@ -73,6 +75,8 @@ Public Class ServerTests
         File.WriteAllText(thumbnail, "screenshot")
         Assert.Equal("1", myServer.ThumbnailAsync(thumbnail).Result)
         Assert.Equal("screenshot", File.ReadAllText(PlayerFolder & "/thumbnail/server-thumbnail.jpg"))
+        ConnectionID = "unlisted"
+        Assert.Equal("", myServer.ThumbnailAsync(thumbnail).Result)
     End Sub
 
     <Fact>
