@@ -1,5 +1,5 @@
 ''' <summary>
-''' The player's full-screen window. It creates the process-wide objects of Module1, logs on once
+''' The player's full-screen window. It creates the process-wide objects of Globals, logs on once
 ''' the Connection ID is listed, and runs the keep-alive, thumbnail and licence timers.
 ''' </summary>
 Public Class frmMain

@@ -7,7 +7,7 @@ Module TestSupport
     Friend ReadOnly PlayerFolder As String = Environment.GetEnvironmentVariable("ELNOTIX_FTP_ROOT") & "/public_html/players/1"
 
     ''' <summary>
-    ''' Sets Module1's objects as the program does before any Server or FTPService call, and
+    ''' Sets Globals' objects as the program does before any Server or FTPService call, and
     ''' empties the tables that record the player's work.
     ''' </summary>
     Friend Sub StartAsProgram()

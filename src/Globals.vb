@@ -3,7 +3,7 @@
 ''' and LocalVideoPath from here, and myServer and myLogging must be assigned before any FTPService
 ''' method runs.
 ''' </summary>
-Module Module1
+Module Globals
 
     Friend myServer As Server
     Friend myLogging As Logging
