@@ -79,7 +79,7 @@ Public Class Server
         End Try
     End Sub
 
-    Private Function UploadThumbail([file] As String) As String
+    Private Function UploadThumbnail([file] As String) As String
         Dim query As String = "SELECT * FROM vw_GetPlayers where ConnectionID='" & EscapeSql(ConnectionID) & "'"
         Dim result = Task.Run(Async Function()
                                   Return Await GetJSON(query)
@@ -367,14 +367,14 @@ Public Class Server
     Public Async Function KeepAliveAsync() As Task
         Await Task.Run(Sub() KeepAlive())
     End Function
-    Public Async Function PlayerStartPlaylistAsync(ByVal s As String) As Task
-        Await Task.Run(Sub() PlayerStartPlaylist(s))
+    Public Async Function PlayerStartPlaylistAsync(ByVal playlistname As String) As Task
+        Await Task.Run(Sub() PlayerStartPlaylist(playlistname))
     End Function
 
     ' Summary:
     '     Async method to get the thumbnail from the server
     Public Async Function ThumbnailAsync([file] As String) As Task(Of String)
-        Return Await Task.Run(Function() UploadThumbail([file]))
+        Return Await Task.Run(Function() UploadThumbnail([file]))
     End Function
 
     ' Summary:
@@ -394,7 +394,7 @@ Public Class Server
     Public Async Function PlayerStartMediaAsync([file] As String) As Task(Of String)
         Return Await Task.Run(Function() PlayerStartMedia([file]))
     End Function
-    Public Async Function PlayerStopMediaASync(ByVal MediaLoggingID As String) As Task
+    Public Async Function PlayerStopMediaAsync(ByVal MediaLoggingID As String) As Task
         Await Task.Run(Sub() PlayerStopMedia(MediaLoggingID))
     End Function
     Private Shared ReadOnly client As New HttpClient()

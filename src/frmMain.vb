@@ -103,7 +103,7 @@ Public Class frmMain
                 Case 3 ' Playing
                     MediaID = Await myServer.PlayerStartMediaAsync(myPlayer.PlaylistCurrentMedia)
                 Case 1, 8 ' Stopped, MediaEnded
-                    Await myServer.PlayerStopMediaASync(MediaID)
+                    Await myServer.PlayerStopMediaAsync(MediaID)
             End Select
         Catch ex As Exception
             myServer.LogError(ex.Message)

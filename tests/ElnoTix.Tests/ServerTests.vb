@@ -50,7 +50,7 @@ Public Class ServerTests
         Dim id As String = myServer.PlayerStartMediaAsync("welcome.mp4").Result
         Dim row As DataRow = Query("SELECT MediaLoggingID, FileName FROM tblMediaLog").Rows(0)
         Assert.Equal({id, "welcome.mp4"}, {row("MediaLoggingID"), row("FileName")})
-        myServer.PlayerStopMediaASync(id).Wait()
+        myServer.PlayerStopMediaAsync(id).Wait()
         Assert.NotNull(Query("SELECT MediaLoggingID FROM tblMediaLog WHERE Stopped IS NOT NULL"))
     End Sub
 
