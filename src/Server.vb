@@ -48,9 +48,9 @@ Public Class Server
         Try
             Dim query As String = $"CALL `PlayerStartSync`('{EscapeSql(ConnectionID)}');"
 
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
             LogError(ex.Message)
         End Try
@@ -63,9 +63,9 @@ Public Class Server
 
         Try
             Dim query As String = $"CALL `PlayerStopSync`('{EscapeSql(ConnectionID)}');"
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
             LogError(ex.Message)
         End Try
@@ -113,8 +113,7 @@ Public Class Server
         Dim dt As DataTable = ConvertJsonStringToDataSet(result)
 
         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
-            Dim SpecialCommands As String = ""
-            SpecialCommands = dt.Rows(0).Item("Instruction")
+            Dim SpecialCommands As String = dt.Rows(0).Item("Instruction")
             If SpecialCommands <> "" Then
                 If SpecialCommands <> "0" Then
                     ClearSpecialCommands()
@@ -127,18 +126,18 @@ Public Class Server
         End If
     End Function
     Public Sub ClearSpecialCommands()
-        Dim query2 As String = "UPDATE tblPlayers Set Instruction = '' WHERE ConnectionID='" & EscapeSql(ConnectionID) & "'"
-        Dim result2 = Task.Run(Async Function()
-                                   Return Await GetJSON(query2)
-                               End Function).GetAwaiter().GetResult()
+        Dim query As String = "UPDATE tblPlayers Set Instruction = '' WHERE ConnectionID='" & EscapeSql(ConnectionID) & "'"
+        Task.Run(Async Function()
+                     Return Await GetJSON(query)
+                 End Function).GetAwaiter().GetResult()
     End Sub
 
     Public Sub LogOff()
         Try
             Dim query As String = $"CALL `PlayerLogOff`('{EscapeSql(ConnectionID)}');"
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
             LogError(ex.Message)
         End Try
@@ -146,9 +145,9 @@ Public Class Server
     Private Sub KeepAlive()
         Try
             Dim query As String = $"CALL `PlayerKeepAlive`('{EscapeSql(ConnectionID)}');"
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
             LogError(ex.Message)
         End Try
@@ -156,28 +155,28 @@ Public Class Server
     Private Sub PlayerStartPlaylist(playlistname As String)
         Try
             Dim query As String = $"CALL `PlayerStartPlaylist`('{EscapeSql(ConnectionID)}', '{EscapeSql(playlistname)}');"
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
             LogError(ex.Message)
         End Try
     End Sub
     Friend Sub LogEvent([message] As String)
         Try
-            Dim query As String = $"CALL `PlayerLogEvent`('{EscapeSql(ConnectionID)}', '{1}', '{EscapeSql([message])}');"
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Dim query As String = $"CALL `PlayerLogEvent`('{EscapeSql(ConnectionID)}', '1', '{EscapeSql([message])}');"
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
         End Try
     End Sub
     Friend Sub LogError([message] As String)
         Try
-            Dim query As String = $"CALL `PlayerLogEvent`('{EscapeSql(ConnectionID)}', '{2}', '{EscapeSql([message])}');"
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Dim query As String = $"CALL `PlayerLogEvent`('{EscapeSql(ConnectionID)}', '2', '{EscapeSql([message])}');"
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
         End Try
     End Sub
@@ -185,10 +184,10 @@ Public Class Server
         Try
             If IsDebugging Then
                 myLogging.LogMessageToFile([message])
-                Dim query As String = $"CALL `PlayerLogEvent`('{EscapeSql(ConnectionID)}', '{9}', '{EscapeSql([message])}');"
-                Dim result = Task.Run(Async Function()
-                                          Return Await GetJSON(query)
-                                      End Function).GetAwaiter().GetResult()
+                Dim query As String = $"CALL `PlayerLogEvent`('{EscapeSql(ConnectionID)}', '9', '{EscapeSql([message])}');"
+                Task.Run(Async Function()
+                             Return Await GetJSON(query)
+                         End Function).GetAwaiter().GetResult()
             End If
 
         Catch ex As Exception
@@ -216,9 +215,9 @@ Public Class Server
     Private Sub PlayerStopMedia(ByVal MediaLoggingID As String)
         Try
             Dim query As String = $"CALL `PlayerStopMedia`('{EscapeSql(MediaLoggingID)}');"
-            Dim result = Task.Run(Async Function()
-                                      Return Await GetJSON(query)
-                                  End Function).GetAwaiter().GetResult()
+            Task.Run(Async Function()
+                         Return Await GetJSON(query)
+                     End Function).GetAwaiter().GetResult()
         Catch ex As Exception
         End Try
     End Sub
