@@ -65,8 +65,7 @@ Public Class Logging
     ''' <remarks></remarks>
     Function LogFolder() As String
         ' The trailing backslash is required because LogFile appends the file name directly.
-        Dim s As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\" + _Company + "\" + _ProgramName + "\"
-        Return s
+        Return System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\" + _Company + "\" + _ProgramName + "\"
     End Function
 
     ''' <summary>
@@ -75,13 +74,10 @@ Public Class Logging
     ''' <returns>A String representing the fully-qualified log file name, with extension.</returns>
     ''' <remarks></remarks>
     Function LogFile() As String
-        Dim s1 As String = LogFolder()
         ' Month and day are zero-padded, giving "Logfile yyyyMMdd", so string order matches date
         ' order. The name is recomputed on each call, so logging moves to a new file when the day
         ' changes.
-        Dim s2 As String = LogfileName & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00")
-        Dim s3 As String = ".log"
-        Return s1 + s2 + s3
+        Return LogFolder() & LogfileName & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00") & ".log"
     End Function
 
 #End Region
@@ -150,12 +146,12 @@ Public Class Logging
             Dim intFF As Integer
             ' Starts at the first call's time, so pruning runs on the first message and then at
             ' most once every 24 hours.
-            Static LastDeleteDate As Date = Now
+            Static NextDeleteDate As Date = Now
             If IO.Directory.Exists(s) = False Then
                 IO.Directory.CreateDirectory(s)
             End If
 
-            Static bFirstMessageHasBeenLogged As Boolean = True
+            Static bIsFirstMessage As Boolean = True
             ' The initial value lies in the past, so the first message of each instance writes the
             ' header.
             Static LastLogDate As Date = New DateTime(2000, 1, 1)
@@ -170,11 +166,11 @@ Public Class Logging
             ' If it's a new day then log system information again '
             ' If it's the start of the app, then log system information '
             If LastLogDate <> DateAndTime.Today Then
-                bFirstMessageHasBeenLogged = True
+                bIsFirstMessage = True
                 LastLogDate = Today
             End If
 
-            If bFirstMessageHasBeenLogged Then
+            If bIsFirstMessage Then
 
                 'Log an initial header to the log file, similar to MS Registration Monitoring
 
@@ -183,7 +179,7 @@ Public Class Logging
                 PrintLine(intFF, "")
                 PrintLine(intFF, "+-------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------")
                 PrintLine(intFF, "|   ")
-                PrintLine(intFF, "|   Current time:              " & Now.ToString() & " (" & ci.DateTimeFormat.ShortDatePattern.ToString & " " & tz.StandardName & " " & tz.DaylightName.ToString() & ") ")
+                PrintLine(intFF, "|   Current time:              " & Now.ToString() & " (" & ci.DateTimeFormat.ShortDatePattern & " " & tz.StandardName & " " & tz.DaylightName & ") ")
                 PrintLine(intFF, "|   Current time (UTC):        " & (DateTime.UtcNow.ToString()))
                 PrintLine(intFF, "|   Computer name:             " & My.Computer.Name)
                 PrintLine(intFF, "|   Operating system:          " & My.Computer.Info.OSFullName)
@@ -208,14 +204,14 @@ Public Class Logging
             'Delete older log files
             Dim ThresholdFileName As String
             'Delete older log files — just once a day rather than every time (tomorrow!)
-            If LastDeleteDate < Now Then
-                LastDeleteDate = Now.AddDays(1)
+            If NextDeleteDate < Now Then
+                NextDeleteDate = Now.AddDays(1)
                 Dim d2 As Date = Now.AddDays(-_logdeletethreshold)
                 ThresholdFileName = LogfileName & d2.Year & Format(d2.Month, "00") & Format(d2.Day, "00")
                 ThresholdFileName = ThresholdFileName.ToLower
 
                 For Each strFile As String In IO.Directory.GetFiles(s)
-                    Dim compareFileName As String = IO.Path.GetFileNameWithoutExtension(strFile.ToString.ToLower)
+                    Dim compareFileName As String = IO.Path.GetFileNameWithoutExtension(strFile.ToLower)
                     'Check that the filename starts like a log file to ensure that only log files are automatically deleted
                     If compareFileName.StartsWith(LogfileName.ToLower) Then
                         ' Both names share the lower-cased prefix, so binary string order is date
@@ -229,8 +225,8 @@ Public Class Logging
 
             End If
 
-            If bFirstMessageHasBeenLogged Then
-                bFirstMessageHasBeenLogged = False
+            If bIsFirstMessage Then
+                bIsFirstMessage = False
             End If
 
         Catch ex As Exception
