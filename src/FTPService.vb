@@ -165,9 +165,6 @@ Public Class FTPService
                     transferOptions.TransferMode = TransferMode.Binary
 
                     ' Synchronize
-                    Dim olddate = DateTime.Now
-                    Dim newdate = olddate.AddMinutes(-1)
-
                     myServer.LogAudit("FTP Sync: Local path " & localpath)
                     myServer.LogAudit("FTP Sync: Remote path " & remotepath & "/" & playerid & "/files/")
 
@@ -224,14 +221,14 @@ Public Class FTPService
 
             Dim xmldocPlaylist As New System.Xml.XmlDataDocument()
 
-            Dim filename3 As String = LocalVideoPath + "\playlist.xml"
-            If (File.Exists(filename3)) Then
-                Using xmlStreamPlaylist = New FileStream(filename3, FileMode.Open, FileAccess.Read)
+            Dim playlistfile As String = LocalVideoPath + "\playlist.xml"
+            If (File.Exists(playlistfile)) Then
+                Using xmlStreamPlaylist = New FileStream(playlistfile, FileMode.Open, FileAccess.Read)
                     xmldocPlaylist.Load(xmlStreamPlaylist)
-                    Dim xmlnode3 As System.Xml.XmlNodeList
-                    xmlnode3 = xmldocPlaylist.GetElementsByTagName("Medias")
-                    If (xmlnode3.Count > 0) Then
-                        For i = 0 To xmlnode3(0).ChildNodes.Count - 1
+                    Dim medianodes As System.Xml.XmlNodeList
+                    medianodes = xmldocPlaylist.GetElementsByTagName("Medias")
+                    If (medianodes.Count > 0) Then
+                        For i = 0 To medianodes(0).ChildNodes.Count - 1
                             If (playlistmedias Is Nothing) Then
                                 playlistmedias = New System.Collections.Generic.List(Of String)
                             End If
@@ -239,7 +236,7 @@ Public Class FTPService
                             ' Only the file name is kept, so matching is by name and
                             ' case-sensitive. An entry with fewer than six children throws and
                             ' aborts the whole cleanup.
-                            Dim mediasource As String = xmlnode3(0).ChildNodes.Item(i).ChildNodes(5).InnerText
+                            Dim mediasource As String = medianodes(0).ChildNodes.Item(i).ChildNodes(5).InnerText
                             mediasource = Path.GetFileName(mediasource)
                             If (playlistmedias.Contains(mediasource) = False) Then playlistmedias.Add(mediasource)
                         Next

@@ -52,7 +52,7 @@ Public Class Player
         Try
             ' The first logical drive root, with its trailing backslash, as the volume API takes;
             ' falls back to "C:\" if none can be read.
-            FirstDrive = Directory.GetLogicalDrives()(0).ToString()
+            FirstDrive = Directory.GetLogicalDrives()(0)
         Catch ex As Exception
             FirstDrive = "C:\"
         End Try
